@@ -38,9 +38,9 @@ Public Class CValidaInscripcionTaller
         es_web = es_web1
         Me.grupo = grupo
 
-        ' This runs outside the Try, but Regresa_Solo_Talleres_BD catches its own query errors and
-        ' gives Nothing. Nothing is read below as "career has no workshops", and the enrollment is
-        ' allowed.
+        ' This runs outside the Try. Regresa_Solo_Talleres_BD gives Nothing when the career has no
+        ' workshops, and the enrollment is allowed; after a failed read it gives a DataSet with no
+        ' table, whose Tables(0) below throws into the Catch, and the enrollment is refused.
         Dim ds_talleres As DataSet = Regresa_Solo_Talleres_BD(clave_carrera)
         Try
             If grado.Trim = "L" Then
@@ -227,8 +227,8 @@ Public Class CValidaInscripcionTaller
                 Next
             End If
         Catch ex As Exception
-            ' Errors appear as a dialog whatever es_web is.
-            MessageBox.Show(ex.ToString)
+            ' Errors appear as a dialog on the desktop only.
+            If Not es_web Then MessageBox.Show(ex.ToString)
         End Try
         Return CUPOS.INTERMEDIO
     End Function
@@ -258,7 +258,9 @@ Public Class CValidaInscripcionTaller
                 Next
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.ToString)
+            ' Thrown on, so that the public methods refuse instead of reading it as no workshop.
+            If Not es_web Then MessageBox.Show(ex.ToString)
+            Throw
         End Try
         Return False
     End Function
@@ -287,14 +289,15 @@ Public Class CValidaInscripcionTaller
                 ds = Nothing
             End If
         Catch ex As Exception
-            ds = Nothing
+            ' Not Nothing, which the callers read as no workshops: a failed read must not allow.
+            ds = New DataSet
         End Try
         If (cnn.State = ConnectionState.Open) Then
             cnn.Close()
         End If
         da.Dispose()
 
-        Return Nothing
+        Return ds
     End Function
     Private Function Regresa_Talleres_Inscritos_TE(carrera As String, clave_unica As String, plan As Short) As DataTable
 
@@ -332,6 +335,11 @@ Public Class CValidaInscripcionTaller
             End If
         Catch ex As Exception
             DT = Nothing
+            ' Career "003" reads these rows in its teacher rule, which a failed read must not pass.
+            If carrera = "003" Then
+                cnn.Close()
+                Throw
+            End If
         End Try
         If (cnn.State = ConnectionState.Open) Then
             cnn.Close()
@@ -514,11 +522,10 @@ Public Class CValidaInscripcionTaller
                     nombres_mat &= (DT_materias.Rows(ind)("nombre") & ControlChars.NewLine)
                 Next
 
-                ' This is an exact, case-sensitive match, while
-                ' CASO_Inscripcion_TallerxRPE_Diferente lowercases grupo first. Only a supervisor
-                ' on the desktop gets the Yes/No override; in web mode a supervisor receives the
-                ' same message as everyone else.
-                If grupo = GRUPO_SUPERVISOR Then
+                ' grupo is lowercased first, as in CASO_Inscripcion_TallerxRPE_Diferente. Only a
+                ' supervisor on the desktop gets the Yes/No override; in web mode a supervisor
+                ' receives the same message as everyone else.
+                If grupo.ToLower = GRUPO_SUPERVISOR Then
 
                     If es_web Then
                         msg_error = "Cuando tienes Autorización de llevar por 3ra. vez un TALLER," & vbCrLf & "NO es posible que inscribir otras materias." & vbCrLf & vbCrLf & "Favor de darlas de baja: " & nombres_mat & " para poder inscribir el TALLER."
@@ -576,7 +583,9 @@ Public Class CValidaInscripcionTaller
                 DT = Nothing
             End If
         Catch ex As Exception
-            DT = Nothing
+            ' A failed read is thrown on, not read as no other subjects.
+            cnn.Close()
+            Throw
         End Try
         If (cnn.State = ConnectionState.Open) Then
             cnn.Close()
@@ -588,8 +597,8 @@ Public Class CValidaInscripcionTaller
     ''' <summary>
     ''' The procedure receives no subject, so the subject and authorization type 1 are matched in
     ''' code against the second result set. A clave that cannot convert to Int, or a reply with
-    ''' fewer than two result sets, throws inside the Try. Either case returns False, which callers
-    ''' read as no authorization.
+    ''' fewer than two result sets, throws inside the Try. Either case, like any failed call, is
+    ''' thrown on to the public methods, whose Catch refuses the enrollment.
     ''' </summary>
     Private Function Consulta_Autorizaciones_Materias_BD(clave As String, ciclo As String, periodo As String, clave_materia As String) As Boolean
         Dim ds As New DataSet
@@ -624,7 +633,8 @@ Public Class CValidaInscripcionTaller
                 ds = Nothing
             End If
         Catch ex As Exception
-            ds = Nothing
+            cnn.Close()
+            Throw
         End Try
         If (cnn.State = ConnectionState.Open) Then
             cnn.Close()
