@@ -44,7 +44,7 @@ Public Class CValidaInscripcionTaller
         Dim ds_talleres As DataSet = Regresa_Solo_Talleres_BD(clave_carrera)
         Try
             If grado.Trim = "L" Then
-                If ((ds_talleres IsNot Nothing)) Then
+                If ds_talleres IsNot Nothing Then
 
                     If Busca_Materia_Taller(clave_materia, clave_carrera, clave_unica, plan, ciclo_inscribir, periodo_inscribir, obj_cupos, ds_talleres.Tables(0), msg_error, nivel) Then
                         Dim inscribeXMapa As Short = 0
@@ -135,7 +135,7 @@ Public Class CValidaInscripcionTaller
         Dim ds_talleres As DataSet = Regresa_Solo_Talleres_BD(clave_carrera)
         Try
             If grado.Trim = "L" Then
-                If ((ds_talleres IsNot Nothing)) Then
+                If ds_talleres IsNot Nothing Then
 
                     ' A False here skips every later check and reaches the final Return True, so
                     ' the subject is treated as a non-workshop. obj_cupos is written only when the
